@@ -51,8 +51,9 @@ Namespace ZwSoft.ZwCAD.ApplicationServices
                 Do
                     ' "." and "_" are command-line prefixes.
                     Dim name As String = doc.Editor.Ask(vbLf & "Command: ").TrimStart("."c, "_"c)
-                    If commands.ContainsKey(name) Then
-                        commands(name).Invoke(Activator.CreateInstance(commands(name).DeclaringType), Nothing)
+                    Dim registered As MethodInfo = Nothing
+                    If commands.TryGetValue(name, registered) Then
+                        registered.Invoke(Activator.CreateInstance(registered.DeclaringType), Nothing)
                     ElseIf name.Equals("MOVE", StringComparison.OrdinalIgnoreCase) Then
                         Move(doc.Editor)
                     ElseIf name <> "" Then

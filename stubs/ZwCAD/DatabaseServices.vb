@@ -95,8 +95,9 @@ Namespace ZwSoft.ZwCAD.DatabaseServices
         Public Overrides ReadOnly Property GeometricExtents As Extents3d
             Get
                 Dim width As Double = Height * TextString.Length
-                Dim xs() As Double = {0, width * Math.Cos(Rotation), -Height * Math.Sin(Rotation), width * Math.Cos(Rotation) - Height * Math.Sin(Rotation)}
-                Dim ys() As Double = {0, width * Math.Sin(Rotation), Height * Math.Cos(Rotation), width * Math.Sin(Rotation) + Height * Math.Cos(Rotation)}
+                Dim cos As Double = Math.Cos(Rotation), sin As Double = Math.Sin(Rotation)
+                Dim xs() As Double = {0, width * cos, -Height * sin, width * cos - Height * sin}
+                Dim ys() As Double = {0, width * sin, Height * cos, width * sin + Height * cos}
                 Return New Extents3d(New Point3d(Position.X + xs.Min(), Position.Y + ys.Min(), 0), New Point3d(Position.X + xs.Max(), Position.Y + ys.Max(), 0))
             End Get
         End Property

@@ -172,13 +172,12 @@ Namespace ZwSoft.ZwCAD.EditorInput
             Do
                 Dim line As String = Ask(vbLf & "Select objects: ")
                 If line = "" Then Exit Do
-                Dim point As Point3d? = ParsePoint(line)
-                Dim found As List(Of Entity)
+                Dim found As New List(Of Entity)
                 If line.Equals("ALL", StringComparison.OrdinalIgnoreCase) Then
-                    found = db.ModelSpace.Entities().ToList()
+                    found.AddRange(db.ModelSpace.Entities())
                 Else
-                    found = New List(Of Entity) From {If(point.HasValue, EntityAt(point.Value), Nothing)}
-                    found.Remove(Nothing)
+                    Dim picked As Entity = EntityAt(ParsePoint(line))
+                    If picked IsNot Nothing Then found.Add(picked)
                 End If
                 If found.Count = 0 Then Console.WriteLine("Nothing selected.")
                 For Each entity As Entity In found
@@ -198,8 +197,9 @@ Namespace ZwSoft.ZwCAD.EditorInput
         Public Sub UpdateScreen()
         End Sub
 
-        Private Function EntityAt(point As Point3d) As Entity
-            Return db.ModelSpace.Entities().FirstOrDefault(Function(entity) entity.GeometricExtents.Contains(point))
+        ' The first entity in model space whose extents hold the point; Nothing when there is no point.
+        Private Function EntityAt(point As Point3d?) As Entity
+            Return db.ModelSpace.Entities().FirstOrDefault(Function(entity) point.HasValue AndAlso entity.GeometricExtents.Contains(point.Value))
         End Function
 
         Private Shared Function ParsePoint(line As String) As Point3d?
