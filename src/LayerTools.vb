@@ -70,14 +70,16 @@ Public Class LayerTools
         If res = Windows.Forms.DialogResult.OK Then
 
             Using trans As Transaction = db.TransactionManager.StartTransaction
-                ' The entity is opened for write so the Object branch can set its colour. The
-                ' Layer branch writes the layer record instead.
-                Dim en As Entity = trans.GetObject(ptRes.ObjectId, OpenMode.ForWrite)
+                ' The entity is opened for read, as an entity on a locked layer can't be opened for
+                ' write; the Object branch upgrades it to set its colour. The Layer branch writes the
+                ' layer record instead.
+                Dim en As Entity = trans.GetObject(ptRes.ObjectId, OpenMode.ForRead)
                 If Not en Is Nothing Then
                     If keyWord = "Layer" Then
                         Dim layer As LayerTableRecord = trans.GetObject(en.LayerId, OpenMode.ForWrite)
                         layer.Color = cDialog.Color
                     ElseIf keyWord = "Object" Then
+                        en.UpgradeOpen()
                         en.Color = cDialog.Color
                     Else
                         Exit Sub

@@ -57,17 +57,18 @@ Public Class TextTools_BreakText
             ' Example: "ABCDE" with i = 2 gives "ABC" and "DE".
             Dim firstStr As String = txtStr.Substring(0, i + 1)
             ' The clones keep the original's height, style, rotation and layer. Only the string
-            ' and position change.
+            ' and position change, and both parts are left-justified so that the position holds.
             Dim firstTxt As DBText = txt.Clone
             firstTxt.TextString = firstStr
+            firstTxt.Justify = AttachmentPoint.BaseLeft
             firstTxt.Position = basePt
 
             Dim secStr As String = txtStr.Substring(i + 1, txtStr.Length - (i + 1))
             Dim secTxt As DBText = txt.Clone
             secTxt.TextString = secStr
+            secTxt.Justify = AttachmentPoint.BaseLeft
             secTxt.Position = secBasePt
-            Dim bt As BlockTable = Trans.GetObject(db.BlockTableId, OpenMode.ForRead)
-            Dim btr As BlockTableRecord = Trans.GetObject(bt(BlockTableRecord.ModelSpace), OpenMode.ForWrite)
+            Dim btr As BlockTableRecord = Trans.GetObject(txt.OwnerId, OpenMode.ForWrite)
             btr.AppendEntity(firstTxt)
             Trans.AddNewlyCreatedDBObject(firstTxt, True)
             btr.AppendEntity(secTxt)
@@ -81,7 +82,9 @@ Public Class TextTools_BreakText
     End Sub
     ''' <summary>
     ''' Walks the characters left to right, building each one's box at the running base point. It
-    ''' stops at the first box containing pt.
+    ''' stops at the first box containing pt, or at the last character, since the boxes run short of
+    ''' the whole text's box by the gaps between letters. Every box takes the whole text's height,
+    ''' and a blank, which has no extents, takes the width of the character before it.
     ''' </summary>
     Function GetPositon(TextID As ObjectId, pt As Point3d) As Integer
         Dim doc As Document = Application.DocumentManager.MdiActiveDocument
@@ -91,6 +94,11 @@ Public Class TextTools_BreakText
             Dim txtStr As String = txt.TextString
             Dim ang As Double = txt.Rotation
             Dim basePt As Point3d = txt.Position
+            Dim wholeTxt As DBText = txt.Clone
+            wholeTxt.Rotation = 0
+            Dim txtHeight As Double = wholeTxt.GeometricExtents.MaxPoint.Y - wholeTxt.GeometricExtents.MinPoint.Y
+            wholeTxt.Dispose()
+            Dim txtWidth As Double = 0
             Dim i As Integer
             For i = 0 To txtStr.Length - 1
                 Dim singleStr As String = txtStr.Substring(i, 1)
@@ -98,8 +106,8 @@ Public Class TextTools_BreakText
                 newTxt.TextString = singleStr
                 newTxt.Position = basePt
                 newTxt.Rotation = 0
-                Dim txtWidth As Double = newTxt.GeometricExtents.MaxPoint.X - newTxt.GeometricExtents.MinPoint.X
-                Dim txtHeight As Double = newTxt.GeometricExtents.MaxPoint.Y - newTxt.GeometricExtents.MinPoint.Y
+                If singleStr.Trim() <> "" Then txtWidth = newTxt.GeometricExtents.MaxPoint.X - newTxt.GeometricExtents.MinPoint.X
+                newTxt.Dispose()
                 ' pt1 lies one width along the text direction and pt2 one height perpendicular to
                 ' it. pt3 is the opposite corner. The order basePt, pt1, pt3, pt2 goes round the
                 ' box, so the polygon does not cross itself.
@@ -114,10 +122,10 @@ Public Class TextTools_BreakText
                 ' The base advances before the test, so on exit basePt, and with it secBasePt, is
                 ' the end of the hit character. Example: at angle 0 from x = 0 with widths 2 and
                 ' 3, a hit on character 1 leaves x = 5.
-                Dim stpt As Point3d = New Point3d(basePt.X + txtWidth * Math.Cos(ang), basePt.Y + txtWidth * Math.Sin(ang), 0)
+                Dim stpt As Point3d = New Point3d(basePt.X + txtWidth * Math.Cos(ang), basePt.Y + txtWidth * Math.Sin(ang), basePt.Z)
                 basePt = stpt
 
-                If PointInFences(pt, pts) = True Then
+                If PointInFences(pt, pts) = True OrElse i = txtStr.Length - 1 Then
                     Exit For
                 End If
 
@@ -142,6 +150,7 @@ Public Class TextTools_BreakText
             NewTxt.Rotation = 0
             width = NewTxt.GeometricExtents.MaxPoint.X - NewTxt.GeometricExtents.MinPoint.X
             height = NewTxt.GeometricExtents.MaxPoint.Y - NewTxt.GeometricExtents.MinPoint.Y
+            NewTxt.Dispose()
             Trans.Commit()
         End Using
         Dim pt1 As New Point3d(basePt.X + width * Math.Cos(ang), basePt.Y + width * Math.Sin(ang), 0)

@@ -37,23 +37,26 @@ Public Class TextTools_ExplodeText
             Dim txtWidth As Double = 0
 
             For i As Integer = 0 To txtStr.Length - 1
-                Dim blkTbl As BlockTable = trans.GetObject(db.BlockTableId, OpenMode.ForRead)
-                Dim btr As BlockTableRecord = trans.GetObject(blkTbl(BlockTableRecord.ModelSpace), OpenMode.ForWrite)
+                Dim btr As BlockTableRecord = trans.GetObject(text.OwnerId, OpenMode.ForWrite)
                 Dim singleStr As String = txtStr.Substring(i, 1)
                 Dim newTxt As DBText = text.Clone
                 newTxt.TextString = singleStr
+                newTxt.Justify = AttachmentPoint.BaseLeft
                 newTxt.Position = basePt
                 ' The clone is measured at rotation 0, so its extents width is the advance along
                 ' the text. The next base steps that width along txtRotation before the real
                 ' rotation is restored. Example: at 90 degrees, a character 2.5 wide moves the
-                ' next base 2.5 along +Y.
+                ' next base 2.5 along +Y. A blank has no extents, so it steps the width of the
+                ' character before it.
                 newTxt.Rotation = 0
                 btr.AppendEntity(newTxt)
                 trans.AddNewlyCreatedDBObject(newTxt, True)
-                Dim txtbnds As Extents3d = newTxt.GeometricExtents
-                Dim p1 As Point3d = txtbnds.MaxPoint
-                txtWidth = p1.X - newTxt.GeometricExtents.MinPoint.X
-                Dim nTxtPt As New Point3d(basePt.X + txtWidth * Math.Cos(txtRotation), basePt.Y + txtWidth * Math.Sin(txtRotation), 0)
+                If singleStr.Trim() <> "" Then
+                    Dim txtbnds As Extents3d = newTxt.GeometricExtents
+                    Dim p1 As Point3d = txtbnds.MaxPoint
+                    txtWidth = p1.X - newTxt.GeometricExtents.MinPoint.X
+                End If
+                Dim nTxtPt As New Point3d(basePt.X + txtWidth * Math.Cos(txtRotation), basePt.Y + txtWidth * Math.Sin(txtRotation), basePt.Z)
                 basePt = nTxtPt
                 newTxt.Rotation = txtRotation
             Next

@@ -44,16 +44,19 @@ Public Class CommandTests
 
     <Fact>
     Public Sub BreakTextSplitsAtThePickedCharacterAndAsksAgainOutsideTheText()
-        Dim saved As String = Run("TEXT Walls 256 0,0 2 0 ABCDE|TEXT Walls 256 20,0 2 90 ABCDE",
-                                  "BreakText|1,1|50,50|5,1|BreakText|19,1|19,5|")
+        ' A blank has no extents, so the break at the space takes the width of the letter before it.
+        Dim saved As String = Run("TEXT Walls 256 0,0 2 0 ABCDE|TEXT Walls 256 20,0 2 90 ABCDE|TEXT Walls 256 0,10 2 0 A B",
+                                  "BreakText|1,1|50,50|5,1|BreakText|19,1|19,5|BreakText|1,11|3,11|")
         Assert.Equal("LAYER 0 7|LAYER Walls 7|CLAYER 0|TEXT Walls 256 0,0 2 0 ABC|TEXT Walls 256 6,0 2 0 DE|" &
-                     "TEXT Walls 256 20,0 2 90 ABC|TEXT Walls 256 20,6 2 90 DE|", saved)
+                     "TEXT Walls 256 20,0 2 90 ABC|TEXT Walls 256 20,6 2 90 DE|TEXT Walls 256 0,10 2 0 A |TEXT Walls 256 4,10 2 0 B|", saved)
     End Sub
 
     <Fact>
     Public Sub ExplodeTextStepsEachCharacterAlongTheRotation()
-        Dim saved As String = Run("TEXT Walls 2 0,0 2 90 ABC|TEXT Doors 256 30,30 2 0 Other", "explodetext|-1,1|")
+        Dim saved As String = Run("TEXT Walls 2 0,0 2 90 ABC|TEXT Doors 256 30,30 2 0 Other|TEXT Doors 256 0,10 2 0 A B",
+                                  "explodetext|-1,1|ExplodeText|1,11|")
         Assert.Equal("LAYER 0 7|LAYER Walls 7|LAYER Doors 7|CLAYER 0|TEXT Doors 256 30,30 2 0 Other|" &
-                     "TEXT Walls 2 0,0 2 90 A|TEXT Walls 2 0,2 2 90 B|TEXT Walls 2 0,4 2 90 C|", saved)
+                     "TEXT Walls 2 0,0 2 90 A|TEXT Walls 2 0,2 2 90 B|TEXT Walls 2 0,4 2 90 C|" &
+                     "TEXT Doors 256 0,10 2 0 A|TEXT Doors 256 2,10 2 0  |TEXT Doors 256 4,10 2 0 B|", saved)
     End Sub
 End Class

@@ -16,6 +16,10 @@ Namespace ZwSoft.ZwCAD.DatabaseServices
         LayerName = 8
     End Enum
 
+    Public Enum AttachmentPoint
+        BaseLeft
+    End Enum
+
     Public Structure ObjectId
         Friend ReadOnly Target As DBObject
 
@@ -55,7 +59,9 @@ Namespace ZwSoft.ZwCAD.DatabaseServices
     End Structure
 
     Public Class DBObject
+        Implements IDisposable
         Friend IsErased As Boolean
+        Public Property OwnerId As ObjectId
 
         ' A copy outside the database, with no id until it is appended.
         Public Function Clone() As Object
@@ -67,6 +73,10 @@ Namespace ZwSoft.ZwCAD.DatabaseServices
 
         Public Sub [Erase]()
             IsErased = True
+        End Sub
+
+        ' Lets go of a clone that was never appended; the stand-in holds nothing else to free.
+        Public Sub Dispose() Implements IDisposable.Dispose
         End Sub
     End Class
 
@@ -89,11 +99,15 @@ Namespace ZwSoft.ZwCAD.DatabaseServices
         Public Property Position As Point3d
         Public Property Rotation As Double
         Public Property Height As Double
+        ' The drawing file holds left-justified texts only, so Position is always where a text starts.
+        Public Property Justify As AttachmentPoint
 
         ' Every character is a cell as wide and as tall as the height. The text's box starts at
-        ' Position and runs along Rotation; the extents are the axis-aligned box around it.
+        ' Position and runs along Rotation; the extents are the axis-aligned box around it. A blank
+        ' text draws nothing, so it has no extents.
         Public Overrides ReadOnly Property GeometricExtents As Extents3d
             Get
+                If TextString.Trim() = "" Then Throw New InvalidOperationException("A blank text has no extents.")
                 Dim width As Double = Height * TextString.Length
                 Dim cos As Double = Math.Cos(Rotation), sin As Double = Math.Sin(Rotation)
                 Dim xs() As Double = {0, width * cos, -Height * sin, width * cos - Height * sin}
@@ -109,24 +123,13 @@ Namespace ZwSoft.ZwCAD.DatabaseServices
         Public Property Color As Color
     End Class
 
-    Public Class BlockTable
-        Inherits DBObject
-        Friend ReadOnly Records As New Dictionary(Of String, BlockTableRecord)(StringComparer.OrdinalIgnoreCase)
-
-        Default Public ReadOnly Property Item(name As String) As ObjectId
-            Get
-                Return New ObjectId(Records(name))
-            End Get
-        End Property
-    End Class
-
     Public Class BlockTableRecord
         Inherits DBObject
-        Public Const ModelSpace As String = "*Model_Space"
         Private ReadOnly items As New List(Of Entity)
 
         Public Function AppendEntity(entity As Entity) As ObjectId
             items.Add(entity)
+            entity.OwnerId = New ObjectId(Me)
             Return New ObjectId(entity)
         End Function
 
@@ -162,16 +165,12 @@ Namespace ZwSoft.ZwCAD.DatabaseServices
     Public Class Database
         Public Property Clayer As ObjectId
         Public ReadOnly TransactionManager As New TransactionManager
-        Public ReadOnly BlockTableId As ObjectId
         Friend ReadOnly ModelSpace As New BlockTableRecord
         Private ReadOnly layers As New List(Of LayerTableRecord)
 
         ' Reads the drawing file, a record a line: LAYER name aci, CLAYER name, and
         ' TEXT layer aci x,y height rotation string (rotation in degrees, the string the rest of the line).
         Friend Sub New(path As String)
-            Dim table As New BlockTable
-            table.Records(BlockTableRecord.ModelSpace) = ModelSpace
-            BlockTableId = New ObjectId(table)
             Clayer = New ObjectId(Layer("0"))
             For Each line As String In File.ReadAllLines(path)
                 Dim fields() As String = line.Split(New Char() {" "c}, 7)

@@ -198,8 +198,10 @@ Namespace ZwSoft.ZwCAD.EditorInput
         End Sub
 
         ' The first entity in model space whose extents hold the point; Nothing when there is no point.
+        ' A blank text has no extents and can't be picked.
         Private Function EntityAt(point As Point3d?) As Entity
-            Return db.ModelSpace.Entities().FirstOrDefault(Function(entity) point.HasValue AndAlso entity.GeometricExtents.Contains(point.Value))
+            Return db.ModelSpace.Entities().FirstOrDefault(Function(entity) point.HasValue AndAlso CType(entity, DBText).TextString.Trim() <> "" AndAlso
+                                                               entity.GeometricExtents.Contains(point.Value))
         End Function
 
         Private Shared Function ParsePoint(line As String) As Point3d?
