@@ -5,7 +5,7 @@ Imports ZwSoft.ZwCAD.DatabaseServices
 Imports ZwSoft.ZwCAD.Geometry
 ''' <summary>
 ''' Splits one single-line text into two at a picked character. secBasePt carries the start of the
-''' second part from GetPositon to ExplodeText, so GetPositon must run first.
+''' second part from GetPosition to ExplodeText, so GetPosition must run first.
 ''' </summary>
 Public Class TextTools_BreakText
     Dim secBasePt As Point3d
@@ -44,7 +44,7 @@ Public Class TextTools_BreakText
         Loop Until FirstInside = True
 
         ' transPos is the index of the last character that stays in the first text.
-        Dim transPos As Integer = GetPositon(txtID, basePt)
+        Dim transPos As Integer = GetPosition(txtID, basePt)
         ExplodeText(txtID, transPos)
     End Sub
     Sub ExplodeText(TextID As ObjectId, i As Integer)
@@ -86,7 +86,7 @@ Public Class TextTools_BreakText
     ''' the whole text's box by the gaps between letters. Every box takes the whole text's height,
     ''' and a blank, which has no extents, takes the width of the character before it.
     ''' </summary>
-    Function GetPositon(TextID As ObjectId, pt As Point3d) As Integer
+    Function GetPosition(TextID As ObjectId, pt As Point3d) As Integer
         Dim doc As Document = Application.DocumentManager.MdiActiveDocument
         Dim db As Database = doc.Database
         Using Trans As Transaction = db.TransactionManager.StartTransaction()
