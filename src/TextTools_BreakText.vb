@@ -11,7 +11,6 @@ Public Class TextTools_BreakText
     Dim secBasePt As Point3d
     <CommandMethod("BreakText")> Public Sub BreakText()
         Dim doc As Document = Application.DocumentManager.MdiActiveDocument
-        Dim db As Database = doc.Database
         Dim ed As Editor = doc.Editor
         Dim txtID As New ObjectId
 
@@ -122,8 +121,7 @@ Public Class TextTools_BreakText
                 ' The base advances before the test, so on exit basePt, and with it secBasePt, is
                 ' the end of the hit character. Example: at angle 0 from x = 0 with widths 2 and
                 ' 3, a hit on character 1 leaves x = 5.
-                Dim stpt As Point3d = New Point3d(basePt.X + txtWidth * Math.Cos(ang), basePt.Y + txtWidth * Math.Sin(ang), basePt.Z)
-                basePt = stpt
+                basePt = New Point3d(basePt.X + txtWidth * Math.Cos(ang), basePt.Y + txtWidth * Math.Sin(ang), basePt.Z)
 
                 If PointInFences(pt, pts) = True OrElse i = txtStr.Length - 1 Then
                     Exit For

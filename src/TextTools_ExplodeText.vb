@@ -52,12 +52,9 @@ Public Class TextTools_ExplodeText
                 btr.AppendEntity(newTxt)
                 trans.AddNewlyCreatedDBObject(newTxt, True)
                 If singleStr.Trim() <> "" Then
-                    Dim txtbnds As Extents3d = newTxt.GeometricExtents
-                    Dim p1 As Point3d = txtbnds.MaxPoint
-                    txtWidth = p1.X - newTxt.GeometricExtents.MinPoint.X
+                    txtWidth = newTxt.GeometricExtents.MaxPoint.X - newTxt.GeometricExtents.MinPoint.X
                 End If
-                Dim nTxtPt As New Point3d(basePt.X + txtWidth * Math.Cos(txtRotation), basePt.Y + txtWidth * Math.Sin(txtRotation), basePt.Z)
-                basePt = nTxtPt
+                basePt = New Point3d(basePt.X + txtWidth * Math.Cos(txtRotation), basePt.Y + txtWidth * Math.Sin(txtRotation), basePt.Z)
                 newTxt.Rotation = txtRotation
             Next
 
