@@ -110,8 +110,7 @@ Public Class LayerTools
 
                 ' This single-entry filter on DxfCode.LayerName limits whatever the user selects
                 ' to entities on the picked entity's layer.
-                Dim sFilter() As TypedValue = New TypedValue(0) {}
-                sFilter.SetValue(New TypedValue(DxfCode.LayerName, layer.Name), 0)
+                Dim sFilter() As TypedValue = {New TypedValue(DxfCode.LayerName, layer.Name)}
                 Dim sFil As New SelectionFilter(sFilter)
                 Dim sRes As PromptSelectionResult = ed.GetSelection(sFil)
 
