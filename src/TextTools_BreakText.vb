@@ -35,9 +35,9 @@ Public Class TextTools_BreakText
         ' The prompt repeats until the point falls inside the box. A cancelled or failed point
         ' prompt leaves FirstInside False and asks again.
         Do
-            Dim op2 As PromptPointResult = doc.Editor.GetPoint(vbLf & "Specify the break point: ")
-            If op2.Status = PromptStatus.OK Then
-                basePt = op2.Value
+            Dim pointRes As PromptPointResult = doc.Editor.GetPoint(vbLf & "Specify the break point: ")
+            If pointRes.Status = PromptStatus.OK Then
+                basePt = pointRes.Value
                 FirstInside = PointInFences(basePt, pts)
             End If
         Loop Until FirstInside = True
@@ -169,7 +169,7 @@ Public Class TextTools_BreakText
     ''' </summary>
     Private Function PointInFences(ByVal pnt1 As Point3d, ByVal fencePnts() As Point3d) As Boolean
         Dim k As Integer
-        Dim jj As Integer = 0, kk As Integer = 0
+        Dim jj As Integer = 0, crossings As Integer = 0
         For jj = 0 To fencePnts.Length - 1
             ' The vertices loop back on themselves - to have a closed polygon
             k = If((jj = (fencePnts.Length - 1)), 0, k + 1)
@@ -185,12 +185,12 @@ Public Class TextTools_BreakText
                 ' Y coordinate needs to fall between these
                 ' two vertices
                 If (pnt1.X < (((fencePnts(k).X - fencePnts(jj).X) * (pnt1.Y - fencePnts(jj).Y)) / (fencePnts(k).Y - fencePnts(jj).Y)) + fencePnts(jj).X) Then
-                    kk += 1
+                    crossings += 1
                 End If
             End If
         Next
         ' Return true if an odd number of intersections are found
-        Return (kk Mod 2) > 0
+        Return (crossings Mod 2) > 0
     End Function
 
 End Class
