@@ -136,7 +136,7 @@ Public Class TextTools_BreakText
     ''' Rotation is zeroed on a clone so the axis-aligned extents give the unrotated width and
     ''' height. The box is then rebuilt at the real angle.
     ''' </summary>
-    Function CalPoint(TextID As ObjectId)
+    Function CalPoint(TextID As ObjectId) As Point3d()
         Dim doc As Document = Application.DocumentManager.MdiActiveDocument
         Dim db As Database = doc.Database
         Dim width As Double, height As Double, ang As Double, basePt As Point3d
